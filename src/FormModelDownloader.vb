@@ -814,7 +814,7 @@ Public Class FormModelDownloader
     ''' This is the shape of the repository listing; "siblings" holds one entry per file.
     ''' </summary>
     <DataContract>
-    Private Class HfModelDetail
+    Friend Class HfModelDetail
         <DataMember(Name:="id")>
         Public Property Id As String
 
@@ -823,7 +823,7 @@ Public Class FormModelDownloader
     End Class
 
     <DataContract>
-    Private Class HfFile
+    Friend Class HfFile
         <DataMember(Name:="rfilename")>
         Public Property FileName As String
 
@@ -901,6 +901,16 @@ Public Class FormModelDownloader
         End Try
     End Function
 
+    ''' <summary>
+    ''' The environment variable HF_ENDPOINT, when set, stands for https://huggingface.co in every
+    ''' request of the Hugging Face downloaders.
+    ''' </summary>
+    Friend Shared Function HfUrl(url As String) As String
+        Dim endpoint As String = Environment.GetEnvironmentVariable("HF_ENDPOINT")
+        If String.IsNullOrEmpty(endpoint) Then Return url
+        Return url.Replace("https://huggingface.co", endpoint.TrimEnd("/"c))
+    End Function
+
     Private Async Function TryLoadFromHuggingFaceAsync() As Task(Of Boolean)
         Const apiUrl As String = "https://huggingface.co/api/models/ggerganov/whisper.cpp"
 
@@ -909,7 +919,7 @@ Public Class FormModelDownloader
                 client.Timeout = TimeSpan.FromSeconds(30)
                 client.DefaultRequestHeaders.UserAgent.ParseAdd("WhisperDesktop/1.0")
 
-                Dim resp = Await client.GetAsync(apiUrl)
+                Dim resp = Await client.GetAsync(HfUrl(apiUrl))
                 If Not resp.IsSuccessStatusCode Then
                     ' Once False is returned, the caller overwrites this status with its fallback
                     ' message.
@@ -1092,7 +1102,7 @@ Public Class FormModelDownloader
 
             ' ResponseHeadersRead returns as soon as the headers arrive, so the file is streamed
             ' to disk in 8 KB chunks instead of being buffered whole in memory first.
-            Using resp As HttpResponseMessage = Await client.GetAsync(mi.DownloadUrl,
+            Using resp As HttpResponseMessage = Await client.GetAsync(HfUrl(mi.DownloadUrl),
                                                                      HttpCompletionOption.ResponseHeadersRead)
                 resp.EnsureSuccessStatusCode()
 
@@ -1232,6 +1242,7 @@ Public Class FormModelDownloader
 
     Private Async Function TryGetContentLengthAsync(url As String) As Task(Of Long)
         If String.IsNullOrWhiteSpace(url) Then Return 0
+        url = HfUrl(url)
 
         Using client As New HttpClient()
             client.Timeout = TimeSpan.FromSeconds(20)

@@ -62,7 +62,7 @@ Partial Public Class FormWhisperDownloader
     Private _lastAssetTipIndex As Integer = -1
 
     Private releases As List(Of GitHubRelease)
-    Private ReadOnly apiUrl As String = "https://api.github.com/repos/ggerganov/whisper.cpp/releases"
+    Private ReadOnly apiUrl As String = If(Environment.GetEnvironmentVariable("GITHUB_API_URL"), "https://api.github.com") & "/repos/ggerganov/whisper.cpp/releases"
 
     Private ReadOnly _owner As Form1
 

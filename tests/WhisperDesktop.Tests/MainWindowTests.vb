@@ -1,0 +1,37 @@
+Imports System.IO
+
+Public Class MainWindowTests
+
+    <Fact>
+    Public Sub StartShowsControlsAndMenuAndRestoresSavedSettings()
+        RunOnUi(
+            Sub()
+                Dim f = OpenMainWindow()
+                For Each name In {"txtWhisperExe", "btnWhisperExe", "btnWhisperDl", "txtModel", "btnModel", "btnModelDl", "txtInput", "btnInput", "btnBatch",
+                                  "cmbLang", "nudThreads", "nudProcessors", "nudBeam", "nudBestOf", "chkTranslate", "chkNoTimestamps", "chkVad",
+                                  "txtVadModel", "btnVadModel", "btnVadModelDl", "btnVadSettings", "chkKeepTimestamp", "grpOutput", "btnRun", "btnStop",
+                                  "chkOpenResult", "chkOpenEachInBatch", "pbProgress", "txtLog"}
+                    Assert.True(Member(Of Control)(f, name).Visible, name)
+                Next
+                Assert.Equal("プリセット", f.MainMenuStrip.Items(0).Text)
+
+                Member(Of TextBox)(f, "txtWhisperExe").Text = "/opt/whisper/whisper-cli.exe"
+                Member(Of TextBox)(f, "txtModel").Text = "/opt/whisper/ggml-base.bin"
+                Member(Of ComboBox)(f, "cmbLang").SelectedItem = "en"
+                Member(Of NumericUpDown)(f, "nudThreads").Value = 3
+                Member(Of CheckBox)(f, "chkOutSrt").Checked = True
+                Member(Of CheckBox)(f, "chkKeepTimestamp").Checked = True
+                f.Close()
+
+                Dim g = OpenMainWindow(keepSettings:=True)
+                Assert.Equal("/opt/whisper/whisper-cli.exe", Member(Of TextBox)(g, "txtWhisperExe").Text)
+                Assert.Equal("/opt/whisper/ggml-base.bin", Member(Of TextBox)(g, "txtModel").Text)
+                Assert.Equal("en", Member(Of ComboBox)(g, "cmbLang").SelectedItem)
+                Assert.Equal(3D, Member(Of NumericUpDown)(g, "nudThreads").Value)
+                Assert.True(Member(Of CheckBox)(g, "chkOutSrt").Checked)
+                Assert.True(Member(Of CheckBox)(g, "chkKeepTimestamp").Checked)
+                g.Close()
+            End Sub)
+    End Sub
+
+End Class
