@@ -31,6 +31,14 @@ Public Class MainWindowTests
                 Assert.True(Member(Of CheckBox)(g, "chkOutSrt").Checked)
                 Assert.True(Member(Of CheckBox)(g, "chkKeepTimestamp").Checked)
                 g.Close()
+
+                ' A config of three lines restores only the paths.
+                File.WriteAllLines(Path.Combine(AppDataDir, "WhisperCPP EasyTranscriber.config"), {"/a/whisper-cli.exe", "/a/model.bin", "/a/talk.mp3"})
+                Dim h = OpenMainWindow(keepSettings:=True)
+                Assert.Equal("/a/talk.mp3", Member(Of TextBox)(h, "txtInput").Text)
+                Assert.Equal("auto", Member(Of ComboBox)(h, "cmbLang").SelectedItem)
+                Assert.False(Member(Of CheckBox)(h, "chkOutSrt").Checked)
+                h.Close()
             End Sub)
     End Sub
 
