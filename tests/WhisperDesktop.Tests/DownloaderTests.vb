@@ -51,7 +51,7 @@ Public Class DownloaderTests
 
                 Dim folder = Path.Combine(NewFolder(), "whisper")
                 Member(Of TextBox)(dlg, "txtSaveFolder").Text = folder
-                Using boxes As New MessageBoxes()
+                Using boxes As New Dialogs()
                     Member(Of Button)(dlg, "btnDownload").PerformClick()
                     PumpUntil(Function() boxes.Seen.Count > 0)
                     Dim destDir = Path.Combine(folder, "whisper-bin-x64")
@@ -88,7 +88,7 @@ Public Class DownloaderTests
                 Dim folder = NewFolder()
                 Member(Of TextBox)(dlg, "txtFolder").Text = folder
                 models.Items(0).Selected = True
-                Using boxes As New MessageBoxes()
+                Using boxes As New Dialogs()
                     Member(Of Button)(dlg, "btnDownload").PerformClick()
                     PumpUntil(Function() boxes.Seen.Count > 0)
                     Dim saved = Path.Combine(folder, "ggml-large-v3-turbo.bin")
@@ -126,7 +126,7 @@ Public Class DownloaderTests
 
                 Dim folder = Path.Combine(NewFolder(), "vad")
                 Member(Of TextBox)(dlg, "txtFolder").Text = folder
-                Using boxes As New MessageBoxes()
+                Using boxes As New Dialogs()
                     Member(Of Button)(dlg, "btnDownload").PerformClick()
                     PumpUntil(Function() boxes.Seen.Count > 0)
                     Dim saved = Path.Combine(folder, "ggml-silero-v5.1.2.bin")

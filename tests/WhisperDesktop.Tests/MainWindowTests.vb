@@ -42,4 +42,25 @@ Public Class MainWindowTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub PickedFilesFillTheBoxesAndThePickedCliAndModelSetTheDecoderLimit()
+        RunOnUi(
+            Sub()
+                Dim dir = NewFolder()
+                Dim f = OpenMainWindow()
+                Dim input = Path.Combine(dir, "talk.mp3")
+                File.WriteAllText(input, "")
+                For Each pick In {("btnWhisperExe", "txtWhisperExe", WhisperCli), ("btnModel", "txtModel", MakeModel(dir)),
+                                  ("btnInput", "txtInput", input), ("btnVadModel", "txtVadModel", MakeModel(dir, "ggml-silero-v5.1.2.bin"))}
+                    Using d As New Dialogs(fileToPick:=pick.Item3)
+                        Member(Of Button)(f, pick.Item1).PerformClick()
+                    End Using
+                    Assert.Equal(pick.Item3, Member(Of TextBox)(f, pick.Item2).Text)
+                Next
+                PumpUntil(Function() Member(Of NumericUpDown)(f, "nudBeam").Maximum = 8D)
+                Assert.Contains("[INFO] whisper-cli の decoder 上限を 8 に設定しました。", LogText(f))
+                f.Close()
+            End Sub)
+    End Sub
+
 End Class

@@ -157,7 +157,7 @@ Public Class RunTests
                 Dim f = OpenMainWindow()
                 Member(Of TextBox)(f, "txtModel").Text = MakeModel(dir)
                 Member(Of TextBox)(f, "txtInput").Text = MakeWav(dir, "err.wav", bursts:=1)
-                Using boxes As New MessageBoxes()
+                Using boxes As New Dialogs()
                     Member(Of Button)(f, "btnRun").PerformClick()
                     Assert.Equal({": whisper-cli.exe を指定してください。"}, boxes.Seen)
                 End Using
@@ -173,7 +173,7 @@ Public Class RunTests
                 ' An input that cannot be decoded gives the conversion error.
                 Dim bad = Path.Combine(dir, "text.mp3")
                 File.WriteAllText(bad, "not audio")
-                Using boxes As New MessageBoxes()
+                Using boxes As New Dialogs()
                     Member(Of TextBox)(f, "txtInput").Text = bad
                     Member(Of Button)(f, "btnRun").PerformClick()
                     Assert.Single(boxes.Seen)

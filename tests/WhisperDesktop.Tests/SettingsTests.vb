@@ -28,7 +28,10 @@ Public Class SettingsTests
                 Member(Of NumericUpDown)(f, "nudThreads").Value = 3
                 Member(Of CheckBox)(f, "chkOutVtt").Checked = True
                 File.WriteAllText(vadConfig, "vad_threshold=0.70" & vbLf)
-                CallPrivate(f, "SavePresetFile", Path.Combine(presetDir, "fast.preset"))
+                Using saveAs As New Dialogs(fileToPick:=Path.Combine(presetDir, "fast.preset"))
+                    Member(Of ToolStripMenuItem)(f, "mnuPresetSave").PerformClick()
+                End Using
+                Assert.True(overwrite.Enabled)
 
                 Member(Of ComboBox)(f, "cmbLang").SelectedItem = "ja"
                 Member(Of NumericUpDown)(f, "nudThreads").Value = 1
@@ -98,7 +101,7 @@ Public Class SettingsTests
                 Dim f = OpenMainWindow()
                 Dim chkVad = Member(Of CheckBox)(f, "chkVad")
                 Member(Of TextBox)(f, "txtVadModel").Text = Path.Combine(NewFolder(), "missing.bin")
-                Using boxes As New MessageBoxes()
+                Using boxes As New Dialogs()
                     chkVad.Checked = True
                     Assert.Single(boxes.Seen)
                     Assert.StartsWith("VADモデル未指定: VADを有効にするには", boxes.Seen(0))

@@ -64,12 +64,23 @@ Friend Module Ui
         Return f
     End Function
 
+    ''' <summary>
+    ''' A field of obj, private ones of its base classes included.
+    ''' </summary>
     Function Member(Of T)(obj As Object, name As String) As T
-        Return CType(obj.GetType().GetField(name, ANY).GetValue(obj), T)
+        Dim type = obj.GetType()
+        While type.GetField(name, ANY) Is Nothing
+            type = type.BaseType
+        End While
+        Return CType(type.GetField(name, ANY).GetValue(obj), T)
     End Function
 
     Function CallPrivate(obj As Object, name As String, ParamArray args() As Object) As Object
-        Return obj.GetType().GetMethod(name, ANY).Invoke(obj, args)
+        Dim type = obj.GetType()
+        While type.GetMethod(name, ANY) Is Nothing
+            type = type.BaseType
+        End While
+        Return type.GetMethod(name, ANY).Invoke(obj, args)
     End Function
 
     Function LogText(f As Form1) As String
@@ -132,21 +143,28 @@ End Module
 
 ''' <summary>
 ''' While in use, answers every message box that opens with the given result and keeps its caption
-''' and text.
+''' and text, and gives every file dialog that opens the file to pick.
 ''' </summary>
-Friend Class MessageBoxes
+Friend Class Dialogs
     Implements IDisposable
 
     Public ReadOnly Seen As New List(Of String)
     Private ReadOnly _timer As New System.Windows.Forms.Timer() With {.Interval = 50}
 
-    Public Sub New(Optional answer As DialogResult = DialogResult.OK)
+    Public Sub New(Optional answer As DialogResult = DialogResult.OK, Optional fileToPick As String = Nothing)
         AddHandler _timer.Tick,
             Sub()
                 For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-                    If f.GetType().Name = "MessageBoxForm" AndAlso f.Visible AndAlso f.DialogResult = DialogResult.None Then
+                    If Not f.Visible OrElse f.DialogResult <> DialogResult.None Then Continue For
+                    If f.GetType().Name = "MessageBoxForm" Then
                         Seen.Add(f.Text & ": " & Member(Of String)(f, "msgbox_text"))
                         f.DialogResult = answer
+                    ElseIf f.GetType().Name = "DialogForm" AndAlso fileToPick IsNot Nothing Then
+                        ' Mono's file dialog: type the name and press its open/save button.
+                        Dim owner = Member(Of CommonDialog)(f, "owner")
+                        Member(Of ComboBox)(owner, "fileNameComboBox").Text = fileToPick
+                        CallPrivate(owner, "OnClickOpenSaveButton", owner, EventArgs.Empty)
+                        Seen.Add("file dialog: " & fileToPick)
                     End If
                 Next
             End Sub
