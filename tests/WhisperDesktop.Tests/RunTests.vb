@@ -95,14 +95,19 @@ Public Class RunTests
                 batch.Show()
                 CallPrivate(batch, "Form_DragDrop", batch, Drop(a, Path.Combine(dir, "missing.wav"), a))
                 CallPrivate(batch, "AddFiles", CObj(New String() {b, a}))
-                Assert.Equal({a, b}, Member(Of ListBox)(batch, "lstFiles").Items.Cast(Of String)())
+                Dim list = Member(Of ListBox)(batch, "lstFiles")
+                Assert.Equal({a, b}, list.Items.Cast(Of String)())
+                list.SelectedIndex = 0
+                Member(Of ToolStripMenuItem)(batch, "mnuDelete").PerformClick()
+                CallPrivate(batch, "AddFiles", CObj(New String() {a}))
+                Assert.Equal({b, a}, list.Items.Cast(Of String)())
 
                 Member(Of Button)(batch, "btnRegister").PerformClick()
                 Assert.False(batch.Visible)
                 PumpUntil(Function() LogText(f).Contains("[BATCH] 一括処理が完了しました。"))
                 Assert.Single(File.ReadAllLines(Path.Combine(dir, "a.txt")))
                 Assert.Equal(2, File.ReadAllLines(Path.Combine(dir, "b.txt")).Length)
-                Assert.Contains("[BATCH] 2/2 件目を処理します: " & b, LogText(f))
+                Assert.Contains("[BATCH] 2/2 件目を処理します: " & a, LogText(f))
                 f.Close()
             End Sub)
     End Sub
