@@ -106,19 +106,18 @@ Friend Module Ui
     End Function
 
     ''' <summary>
-    ''' A 16-bit WAV of tone bursts between silences: half a second of silence, then each burst
+    ''' A 44.1 kHz 16-bit stereo WAV of tone bursts between silences: half a second of silence, then each burst
     ''' followed by gapSec of silence.
     ''' </summary>
-    Function MakeWav(dir As String, name As String, bursts As Integer, Optional rate As Integer = 44100, Optional channels As Integer = 2,
-                     Optional burstSec As Double = 0.5, Optional gapSec As Double = 0.5) As String
+    Function MakeWav(dir As String, name As String, bursts As Integer, Optional burstSec As Double = 0.5, Optional gapSec As Double = 0.5) As String
+        Const rate As Integer = 44100
         Dim filePath = Path.Combine(dir, name)
-        Using w As New WaveFileWriter(filePath, New WaveFormat(rate, 16, channels))
+        Using w As New WaveFileWriter(filePath, New WaveFormat(rate, 16, 2))
             Dim writeSecs = Sub(secs As Double, loud As Boolean)
                                 For n As Integer = 0 To CInt(secs * rate) - 1
                                     Dim v As Single = If(loud, CSng(0.5 * Math.Sin(2 * Math.PI * 440 * n / rate)), 0.0F)
-                                    For c As Integer = 1 To channels
-                                        w.WriteSample(v)
-                                    Next
+                                    w.WriteSample(v)
+                                    w.WriteSample(v)
                                 Next
                             End Sub
             writeSecs(0.5, False)
@@ -142,7 +141,7 @@ Friend Module Ui
 End Module
 
 ''' <summary>
-''' While in use, answers every message box that opens with the given result and keeps its caption
+''' While in use, answers OK to every message box that opens and keeps its caption
 ''' and text, and gives every file dialog that opens the file to pick.
 ''' </summary>
 Friend Class Dialogs
@@ -151,14 +150,14 @@ Friend Class Dialogs
     Public ReadOnly Seen As New List(Of String)
     Private ReadOnly _timer As New System.Windows.Forms.Timer() With {.Interval = 50}
 
-    Public Sub New(Optional answer As DialogResult = DialogResult.OK, Optional fileToPick As String = Nothing)
+    Public Sub New(Optional fileToPick As String = Nothing)
         AddHandler _timer.Tick,
             Sub()
                 For Each f In Application.OpenForms.Cast(Of Form)().ToList()
                     If Not f.Visible OrElse f.DialogResult <> DialogResult.None Then Continue For
                     If f.GetType().Name = "MessageBoxForm" Then
                         Seen.Add(f.Text & ": " & Member(Of String)(f, "msgbox_text"))
-                        f.DialogResult = answer
+                        f.DialogResult = DialogResult.OK
                     ElseIf f.GetType().Name = "DialogForm" AndAlso fileToPick IsNot Nothing Then
                         ' Mono's file dialog: type the name and press its open/save button.
                         Dim owner = Member(Of CommonDialog)(f, "owner")
