@@ -638,6 +638,10 @@ Public Class Form1
         ' it.
         Dim format16k As New WaveFormat(16000, 16, 1)
 
+        ' The path is recorded before the file is written, so DeleteTempWave also removes a
+        ' partly written file when the conversion throws.
+        tempWavePath = dstPath
+
         ' Decoding goes through Windows Media Foundation, so the formats that open depend on the
         ' codecs installed on the machine.
         Using reader As New MediaFoundationReader(inputPath)
@@ -648,9 +652,6 @@ Public Class Form1
             End Using
         End Using
 
-        ' The path is recorded only after the file is fully written, and DeleteTempWave removes
-        ' whatever path is stored here.
-        tempWavePath = dstPath
         Return dstPath
     End Function
 
@@ -748,6 +749,21 @@ Public Class Form1
             DeleteTempWave()
             '=== 進捗を0にして終了
             SetProgressSafe(0)
+
+            '=== 一括処理中なら、このファイルを飛ばして次のファイルへ（最後なら一括処理を終える）
+            If isBatchRunning AndAlso batchQueue IsNot Nothing Then
+                batchIndex += 1
+                If batchIndex < batchQueue.Count Then
+                    AppendLog("")
+                    AppendLog($"[BATCH] {batchIndex + 1}/{batchQueue.Count} 件目を処理します: {batchQueue(batchIndex)}")
+                    StartWhisperRun(batchQueue(batchIndex), False)
+                Else
+                    AppendLog("[BATCH] 一括処理が完了しました。")
+                    isBatchRunning = False
+                    batchQueue = Nothing
+                    batchIndex = -1
+                End If
+            End If
             Return
         End Try
 
@@ -851,6 +867,8 @@ Public Class Form1
 
         '=== プロセス起動 ======
         Try
+            ' The previous run's process has exited and been read by FinishProcess.
+            If _proc IsNot Nothing Then _proc.Dispose()
             _proc = New Process()
             _proc.StartInfo = psi
             ' Handlers are attached before Start, and BeginOutputReadLine is called after it, as
@@ -1790,6 +1808,9 @@ Public Class Form1
             chkNoTimestamps.Checked = b
         End If
 
+        ' The VAD model is restored before the VAD box, whose change handler checks that model.
+        If mainLines.Count >= 19 Then txtVadModel.Text = mainLines(18)
+
         If mainLines.Count >= 11 AndAlso Boolean.TryParse(mainLines(10), b) Then
             chkVad.Checked = b
         End If
@@ -1821,8 +1842,6 @@ Public Class Form1
         If mainLines.Count >= 18 AndAlso Boolean.TryParse(mainLines(17), b) Then
             chkOpenEachInBatch.Checked = b
         End If
-
-        If mainLines.Count >= 19 Then txtVadModel.Text = mainLines(18)
 
         '== VAD設定内容を書き戻す ==============
         Try

@@ -1111,34 +1111,44 @@ Public Class FormModelDownloader
                     total = resp.Content.Headers.ContentLength.Value
                 End If
 
-                Using stream As Stream = Await resp.Content.ReadAsStreamAsync(),
-                      fs As New FileStream(fullPath, FileMode.Create, FileAccess.Write, FileShare.None)
+                ' The file is written under a .part name and replaces the target only when complete,
+                ' so a failed download leaves a model already there as it was.
+                Dim partPath As String = fullPath & ".part"
+                Try
+                    Using stream As Stream = Await resp.Content.ReadAsStreamAsync(),
+                          fs As New FileStream(partPath, FileMode.Create, FileAccess.Write, FileShare.None)
 
-                    Dim buffer(8191) As Byte
-                    Dim readBytes As Integer
-                    Dim totalRead As Long = 0
+                        Dim buffer(8191) As Byte
+                        Dim readBytes As Integer
+                        Dim totalRead As Long = 0
 
-                    Do
-                        readBytes = Await stream.ReadAsync(buffer, 0, buffer.Length)
-                        ' ReadAsync returns 0 only at the end of the stream.
-                        If readBytes <= 0 Then Exit Do
+                        Do
+                            readBytes = Await stream.ReadAsync(buffer, 0, buffer.Length)
+                            ' ReadAsync returns 0 only at the end of the stream.
+                            If readBytes <= 0 Then Exit Do
 
-                        Await fs.WriteAsync(buffer, 0, readBytes)
-                        totalRead += readBytes
+                            Await fs.WriteAsync(buffer, 0, readBytes)
+                            totalRead += readBytes
 
-                        If total > 0 Then
-                            ' Here `/` is floating-point division and CInt rounds to the nearest
-                            ' value. For example, 3,000,000 of 8,000,000 bytes is 37.5, shown as
-                            ' 38. SetProgress clamps values outside 0–100, such as when more bytes
-                            ' arrive than Content-Length announced.
-                            Dim rate As Integer = CInt((totalRead * 100L) / total)
-                            SetProgress(rate)
-                            SetStatus($"ダウンロード中... {rate}%  ({totalRead / 1024.0 / 1024.0:F1} / {total / 1024.0 / 1024.0:F1} MB)")
-                        Else
-                            SetStatus($"ダウンロード中...  ({totalRead / 1024.0 / 1024.0:F1} MB)")
-                        End If
-                    Loop
-                End Using
+                            If total > 0 Then
+                                ' Here `/` is floating-point division and CInt rounds to the nearest
+                                ' value. For example, 3,000,000 of 8,000,000 bytes is 37.5, shown as
+                                ' 38. SetProgress clamps values outside 0–100, such as when more bytes
+                                ' arrive than Content-Length announced.
+                                Dim rate As Integer = CInt((totalRead * 100L) / total)
+                                SetProgress(rate)
+                                SetStatus($"ダウンロード中... {rate}%  ({totalRead / 1024.0 / 1024.0:F1} / {total / 1024.0 / 1024.0:F1} MB)")
+                            Else
+                                SetStatus($"ダウンロード中...  ({totalRead / 1024.0 / 1024.0:F1} MB)")
+                            End If
+                        Loop
+                    End Using
+                Catch
+                    File.Delete(partPath)
+                    Throw
+                End Try
+                If File.Exists(fullPath) Then File.Delete(fullPath)
+                File.Move(partPath, fullPath)
 
                 ' Only a known Content-Length is recorded here. A reply without one leaves the
                 ' size to the file-length check below.
@@ -1209,14 +1219,15 @@ Public Class FormModelDownloader
             Await gate.WaitAsync()
 
             ' The body runs on a thread-pool thread, so screen updates from it have to go through
-            ' Invoke, as RefreshVisibleListItemSize does.
+            ' Invoke, as RefreshVisibleListItemSize does. So does the size cache, which the UI
+            ' thread reads and saves while other refreshes may still be running.
             Dim t = Task.Run(
                 Async Function()
                     Try
                         Dim len As Long = Await TryGetContentLengthAsync(m.DownloadUrl)
                         If len > 0 Then
                             m.SizeBytes = len
-                            UpdateSizeCache(m.FileName, len, DateTime.UtcNow)
+                            Me.Invoke(New Action(Sub() UpdateSizeCache(m.FileName, len, DateTime.UtcNow)))
                             RefreshVisibleListItemSize(m)
                         End If
                     Catch

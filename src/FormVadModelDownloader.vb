@@ -160,19 +160,29 @@ Public Class FormVadModelDownloader
                     resp.EnsureSuccessStatusCode()
                     Dim total As Long = If(resp.Content.Headers.ContentLength, 0L)
 
-                    Using stream As Stream = Await resp.Content.ReadAsStreamAsync(),
-                          fs As New FileStream(savedPath, FileMode.Create, FileAccess.Write, FileShare.None)
-                        Dim buffer(8191) As Byte
-                        Dim totalRead As Long = 0
-                        Do
-                            Dim readBytes As Integer = Await stream.ReadAsync(buffer, 0, buffer.Length)
-                            If readBytes <= 0 Then Exit Do
-                            Await fs.WriteAsync(buffer, 0, readBytes)
-                            totalRead += readBytes
-                            If total > 0 Then SetProgress(CInt(totalRead * 100L / total))
-                            SetStatus($"ダウンロード中...  ({totalRead / 1024.0 / 1024.0:F1} MB)")
-                        Loop
-                    End Using
+                    ' Written under a .part name first, so a failed download leaves a file already there
+                    ' as it was.
+                    Dim partPath As String = savedPath & ".part"
+                    Try
+                        Using stream As Stream = Await resp.Content.ReadAsStreamAsync(),
+                              fs As New FileStream(partPath, FileMode.Create, FileAccess.Write, FileShare.None)
+                            Dim buffer(8191) As Byte
+                            Dim totalRead As Long = 0
+                            Do
+                                Dim readBytes As Integer = Await stream.ReadAsync(buffer, 0, buffer.Length)
+                                If readBytes <= 0 Then Exit Do
+                                Await fs.WriteAsync(buffer, 0, readBytes)
+                                totalRead += readBytes
+                                If total > 0 Then SetProgress(CInt(totalRead * 100L / total))
+                                SetStatus($"ダウンロード中...  ({totalRead / 1024.0 / 1024.0:F1} MB)")
+                            Loop
+                        End Using
+                    Catch
+                        File.Delete(partPath)
+                        Throw
+                    End Try
+                    If File.Exists(savedPath) Then File.Delete(savedPath)
+                    File.Move(partPath, savedPath)
                 End Using
             End Using
 

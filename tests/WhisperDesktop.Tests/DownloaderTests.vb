@@ -23,6 +23,46 @@ Public Class DownloaderTests
         Return $"http://127.0.0.1:{port}"
     End Function
 
+    ''' <summary>
+    ''' A loopback server for one request that announces a whole file, sends a part of it and
+    ''' hangs up.
+    ''' </summary>
+    Private Shared Function BrokenServer() As String
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Threading.Tasks.Task.Run(
+            Sub()
+                Using client = listener.AcceptTcpClient(), stream = client.GetStream()
+                    Dim request As New Text.StringBuilder()
+                    Dim buffer(4095) As Byte
+                    While Not request.ToString().Contains(vbCrLf & vbCrLf)
+                        request.Append(Text.Encoding.ASCII.GetString(buffer, 0, stream.Read(buffer, 0, buffer.Length)))
+                    End While
+                    Dim head = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 1000000" & vbCrLf & vbCrLf)
+                    stream.Write(head, 0, head.Length)
+                    stream.Write(buffer, 0, buffer.Length)
+                End Using
+                listener.Stop()
+            End Sub)
+        Return $"http://127.0.0.1:{DirectCast(listener.LocalEndpoint, IPEndPoint).Port}"
+    End Function
+
+    ''' <summary>
+    ''' Downloads the selected file again from BrokenServer: the error is shown and the file already
+    ''' there stays as it was, with nothing beside it.
+    ''' </summary>
+    Private Shared Sub DownloadBreaksOffAndKeeps(dlg As Form, kept As String, message As String)
+        Dim before = File.ReadAllBytes(kept)
+        Environment.SetEnvironmentVariable("HF_ENDPOINT", BrokenServer())
+        Using boxes As New Dialogs()
+            Member(Of Button)(dlg, "btnDownload").PerformClick()
+            PumpUntil(Function() boxes.Seen.Count > 0)
+            Assert.StartsWith(message, boxes.Seen(0))
+        End Using
+        Assert.Equal(before, File.ReadAllBytes(kept))
+        Assert.Equal({kept}, Directory.GetFiles(Path.GetDirectoryName(kept)))
+    End Sub
+
     Private Shared Function Texts(items As IEnumerable) As String()
         Return items.Cast(Of Object)().Select(Function(i) i.ToString()).ToArray()
     End Function
@@ -97,6 +137,8 @@ Public Class DownloaderTests
                     Assert.Equal(saved, Member(Of TextBox)(f, "txtModel").Text)
                 End Using
                 Assert.Contains("""ggml-large-v3-turbo.bin""", File.ReadAllText(Path.Combine(AppDataDir, "whisper_model_size_cache.json")))
+
+                DownloadBreaksOffAndKeeps(dlg, Path.Combine(folder, "ggml-large-v3-turbo.bin"), "エラー: モデルのダウンロードに失敗しました。")
                 dlg.Close()
 
                 ' A listing that fails (404) gives the fixed list.
@@ -134,6 +176,7 @@ Public Class DownloaderTests
                     Assert.Equal(885 * 1024, New FileInfo(saved).Length)
                     Assert.Equal(saved, Member(Of TextBox)(f, "txtVadModel").Text)
                 End Using
+                DownloadBreaksOffAndKeeps(dlg, Path.Combine(folder, "ggml-silero-v5.1.2.bin"), "エラー: VADモデルのダウンロードに失敗しました。")
                 dlg.Close()
                 Dim chkVad = Member(Of CheckBox)(f, "chkVad")
                 chkVad.Checked = True

@@ -183,6 +183,13 @@ Public Class RunTests
                     Member(Of Button)(f, "btnRun").PerformClick()
                     Assert.Single(boxes.Seen)
                     Assert.StartsWith("変換エラー: WAV への変換に失敗しました。", boxes.Seen(0))
+
+                    ' In a batch, such a file is skipped and the next one runs.
+                    Member(Of NumericUpDown)(f, "nudBeam").Value = 5
+                    f.StartBatch(New List(Of String) From {bad, MakeWav(dir, "next.wav", bursts:=1)})
+                    PumpUntil(Function() LogText(f).Contains("[BATCH] 一括処理が完了しました。"))
+                    Assert.Equal(2, boxes.Seen.Count)
+                    Assert.Single(File.ReadAllLines(Path.Combine(dir, "next.txt")))
                 End Using
                 Assert.Empty(TempWaves())
                 f.Close()

@@ -55,6 +55,16 @@ Public Class SettingsTests
                 Assert.Equal("ja", Member(Of ComboBox)(f, "cmbLang").SelectedItem)
                 Assert.Empty(File.ReadAllText(vadConfig))
                 Assert.Equal({"fast", "plain"}, PresetItems(f).Select(Function(i) i.Text))
+
+                ' A preset with VAD on keeps it on when its VAD model exists, though the box was empty.
+                Dim vadModel = MakeModel(NewFolder(), "ggml-silero-v5.1.2.bin")
+                File.WriteAllLines(Path.Combine(presetDir, "vad.preset"), Enumerable.Repeat("", 10).Concat({"True"}).Concat(Enumerable.Repeat("", 7)).Concat({vadModel}))
+                Using boxes As New Dialogs()
+                    PresetItems(f).Single(Function(i) i.Text = "vad").PerformClick()
+                    Assert.Empty(boxes.Seen)
+                End Using
+                Assert.True(Member(Of CheckBox)(f, "chkVad").Checked)
+                Assert.Equal(vadModel, Member(Of TextBox)(f, "txtVadModel").Text)
                 f.Close()
             End Sub)
     End Sub
