@@ -74,7 +74,7 @@ Partial Class Form1
     Private chkOutSrt As System.Windows.Forms.CheckBox
     Private chkOutVtt As System.Windows.Forms.CheckBox
     Private chkOutJson As System.Windows.Forms.CheckBox
-    Private chkKeepTimestamp As System.Windows.Forms.CheckBox
+    Private chkRemoveTimestamps As System.Windows.Forms.CheckBox
     Private btnRun As System.Windows.Forms.Button
     Private btnStop As System.Windows.Forms.Button
     Private chkOpenResult As System.Windows.Forms.CheckBox

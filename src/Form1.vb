@@ -238,15 +238,15 @@ Public Class Form1
 
         '=== タイムスタンプ削除オプション ====
         y += 36 + btnH + 6
-        chkKeepTimestamp = New CheckBox() With {
+        chkRemoveTimestamps = New CheckBox() With {
             .Text = "タイムスタンプを削除する",
             .Left = leftX,
             .Top = y,
             .Width = 260,
             .Checked = False   ' デフォルトOFF
         }
-        Me.Controls.Add(chkKeepTimestamp)
-        tt.SetToolTip(chkKeepTimestamp, "チェックON: TXTから [00:00:.. --> ..] を削除 / OFF: そのまま残します。")
+        Me.Controls.Add(chkRemoveTimestamps)
+        tt.SetToolTip(chkRemoveTimestamps, "チェックON: TXTから [00:00:.. --> ..] を削除 / OFF: そのまま残します。")
 
         '=== 出力フォーマット選択（チェックボックス4つ）=======
         y += 32
@@ -437,7 +437,7 @@ Public Class Form1
             End If
 
             If lines.Length >= 12 AndAlso Boolean.TryParse(lines(11), b) Then
-                chkKeepTimestamp.Checked = b
+                chkRemoveTimestamps.Checked = b
             End If
 
             If lines.Length >= 13 AndAlso Boolean.TryParse(lines(12), b) Then
@@ -497,7 +497,7 @@ Public Class Form1
             data.Add(chkTranslate.Checked.ToString())
             data.Add(chkNoTimestamps.Checked.ToString())
             data.Add(chkVad.Checked.ToString())
-            data.Add(chkKeepTimestamp.Checked.ToString())
+            data.Add(chkRemoveTimestamps.Checked.ToString())
 
             data.Add(chkOutTxt.Checked.ToString())
             data.Add(chkOutSrt.Checked.ToString())
@@ -1111,7 +1111,7 @@ Public Class Form1
             End If
 
             '=== タイムスタンプ削除モード =====================
-            If chkKeepTimestamp.Checked Then
+            If chkRemoveTimestamps.Checked Then
                 ' When this box is checked, only the text after the bracket is kept. A line with
                 ' nothing after the timestamp becomes blank and is dropped below.
                 Dim bodyText As String = mt.Groups(9).Value
@@ -1714,7 +1714,7 @@ Public Class Form1
         data.Add(chkTranslate.Checked.ToString())          '【Line 9】 translate
         data.Add(chkNoTimestamps.Checked.ToString())       '【Line 10】 no timestamps
         data.Add(chkVad.Checked.ToString())                '【Line 11】 vad
-        data.Add(chkKeepTimestamp.Checked.ToString())      '【Line 12】 keep timestamp
+        data.Add(chkRemoveTimestamps.Checked.ToString())   '【Line 12】 remove timestamps
 
         data.Add(chkOutTxt.Checked.ToString())             '【Line 13】 txt output
         data.Add(chkOutSrt.Checked.ToString())             '【Line 14】 srt output
@@ -1816,7 +1816,7 @@ Public Class Form1
         End If
 
         If mainLines.Count >= 12 AndAlso Boolean.TryParse(mainLines(11), b) Then
-            chkKeepTimestamp.Checked = b
+            chkRemoveTimestamps.Checked = b
         End If
 
         If mainLines.Count >= 13 AndAlso Boolean.TryParse(mainLines(12), b) Then

@@ -9,7 +9,7 @@ Public Class MainWindowTests
                 Dim f = OpenMainWindow()
                 For Each name In {"txtWhisperExe", "btnWhisperExe", "btnWhisperDl", "txtModel", "btnModel", "btnModelDl", "txtInput", "btnInput", "btnBatch",
                                   "cmbLang", "nudThreads", "nudProcessors", "nudBeam", "nudBestOf", "chkTranslate", "chkNoTimestamps", "chkVad",
-                                  "txtVadModel", "btnVadModel", "btnVadModelDl", "btnVadSettings", "chkKeepTimestamp", "grpOutput", "btnRun", "btnStop",
+                                  "txtVadModel", "btnVadModel", "btnVadModelDl", "btnVadSettings", "chkRemoveTimestamps", "grpOutput", "btnRun", "btnStop",
                                   "chkOpenResult", "chkOpenEachInBatch", "pbProgress", "txtLog"}
                     Assert.True(Member(Of Control)(f, name).Visible, name)
                 Next
@@ -20,7 +20,7 @@ Public Class MainWindowTests
                 Member(Of ComboBox)(f, "cmbLang").SelectedItem = "en"
                 Member(Of NumericUpDown)(f, "nudThreads").Value = 3
                 Member(Of CheckBox)(f, "chkOutSrt").Checked = True
-                Member(Of CheckBox)(f, "chkKeepTimestamp").Checked = True
+                Member(Of CheckBox)(f, "chkRemoveTimestamps").Checked = True
                 f.Close()
 
                 Dim g = OpenMainWindow(keepSettings:=True)
@@ -29,7 +29,7 @@ Public Class MainWindowTests
                 Assert.Equal("en", Member(Of ComboBox)(g, "cmbLang").SelectedItem)
                 Assert.Equal(3D, Member(Of NumericUpDown)(g, "nudThreads").Value)
                 Assert.True(Member(Of CheckBox)(g, "chkOutSrt").Checked)
-                Assert.True(Member(Of CheckBox)(g, "chkKeepTimestamp").Checked)
+                Assert.True(Member(Of CheckBox)(g, "chkRemoveTimestamps").Checked)
                 g.Close()
 
                 ' A config of three lines restores only the paths.

@@ -38,7 +38,7 @@ Public Class RunTests
                 Assert.Contains("=== Whisper終了 ===", LogText(f))
                 Assert.Empty(TempWaves())
 
-                Member(Of CheckBox)(f, "chkKeepTimestamp").Checked = True
+                Member(Of CheckBox)(f, "chkRemoveTimestamps").Checked = True
                 RunAndWait(f, input)
                 lines = File.ReadAllLines(Path.Combine(dir, "talk.txt"))
                 Assert.Equal(3, lines.Length)
