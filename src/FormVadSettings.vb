@@ -87,7 +87,7 @@ Public Class FormVadSettings
             .Increment = 0.01D,
             .Minimum = 0D,
             .Maximum = 1D,
-            .Value = 0.5D
+            .Value = CDec(DEFAULT_VAD_THRESHOLD)
         }
         Controls.AddRange({lblVadThreshold, nudVadThreshold})
         tt.SetToolTip(lblVadThreshold,
@@ -112,7 +112,7 @@ Public Class FormVadSettings
             .Increment = 10,
             .Minimum = 0,
             .Maximum = 5000,
-            .Value = 250
+            .Value = DEFAULT_MIN_SPEECH_MS
         }
         Controls.AddRange({lblMinSpeech, nudMinSpeech})
         tt.SetToolTip(lblMinSpeech,
@@ -137,7 +137,7 @@ Public Class FormVadSettings
             .Increment = 10,
             .Minimum = 0,
             .Maximum = 5000,
-            .Value = 100
+            .Value = DEFAULT_MIN_SILENCE_MS
         }
         Controls.AddRange({lblMinSilence, nudMinSilence})
         tt.SetToolTip(lblMinSilence,
@@ -161,7 +161,7 @@ Public Class FormVadSettings
             .Increment = 5,
             .Minimum = 0,
             .Maximum = 2000,
-            .Value = 30
+            .Value = DEFAULT_SPEECH_PAD_MS
         }
         Controls.AddRange({lblSpeechPad, nudSpeechPad})
         tt.SetToolTip(lblSpeechPad,
@@ -185,7 +185,7 @@ Public Class FormVadSettings
             .Increment = 0.01D,
             .Minimum = 0D,
             .Maximum = 2D,
-            .Value = 0.1D
+            .Value = CDec(DEFAULT_SAMPLES_OVERLAP_SEC)
         }
         Controls.AddRange({lblOverlap, nudOverlap})
         tt.SetToolTip(lblOverlap,
@@ -226,13 +226,11 @@ Public Class FormVadSettings
     End Sub
 
     Private Sub btnDefault_Click(sender As Object, e As EventArgs)
-        ' These literals repeat the DEFAULT_ constants and the initial spinner values. LoadVadArgs
-        ' uses only the constants, so a change to any default has to be made in all three places.
-        nudVadThreshold.Value = 0.5D
-        nudMinSpeech.Value = 250D
-        nudMinSilence.Value = 100D
-        nudSpeechPad.Value = 30D
-        nudOverlap.Value = 0.1D
+        nudVadThreshold.Value = CDec(DEFAULT_VAD_THRESHOLD)
+        nudMinSpeech.Value = DEFAULT_MIN_SPEECH_MS
+        nudMinSilence.Value = DEFAULT_MIN_SILENCE_MS
+        nudSpeechPad.Value = DEFAULT_SPEECH_PAD_MS
+        nudOverlap.Value = CDec(DEFAULT_SAMPLES_OVERLAP_SEC)
     End Sub
 
     ''' <summary>
