@@ -435,8 +435,7 @@ Partial Public Class FormWhisperDownloader
             ' empty on machines with no named adapter.
             Using searcher As New System.Management.ManagementObjectSearcher("SELECT Name FROM Win32_VideoController")
                 For Each obj In searcher.Get()
-                    Dim mobj = DirectCast(obj, System.Management.ManagementObject)
-                    Dim v = mobj("Name")
+                    Dim v = obj("Name")
                     Dim name As String = If(v Is Nothing, "", v.ToString())
                     If Not System.String.IsNullOrWhiteSpace(name) Then
                         gpus.Add(name.Trim())
@@ -471,7 +470,6 @@ Partial Public Class FormWhisperDownloader
 
         ' 32/64 bit 判定（PC側）
         Dim is64 As Boolean = Environment.Is64BitOperatingSystem
-        Dim judgePrefix As String = ""
 
         ' --- 用途別説明 ---
         If n.Contains("cublas") OrElse n.Contains("cuda") Then
@@ -487,34 +485,34 @@ Partial Public Class FormWhisperDownloader
                 sb.AppendLine("このPC判定: NVIDIA GPU が見当たらないため、このアセットは非推奨です（CPU版を推奨）。")
             End If
 
-            Return judgePrefix & sb.ToString().TrimEnd()
+            Return sb.ToString().TrimEnd()
 
         ElseIf n.Contains("vulkan") Then
             Dim sb As New StringBuilder()
             sb.AppendLine("概要: Vulkan 対応GPUを使うビルドです（環境依存）。")
             sb.AppendLine("メリット: GPUが対応していれば高速化できる可能性があります。")
             sb.AppendLine("注意: GPU/ドライバ/Vulkanランタイムの条件が絡みやすく、まずはCPU版で動作確認してからが安全です。")
-            Return judgePrefix & sb.ToString().TrimEnd()
+            Return sb.ToString().TrimEnd()
 
         ElseIf n.Contains("openvino") Then
             Dim sb As New StringBuilder()
             sb.AppendLine("概要: Intel OpenVINO を利用するビルドです（Intel環境向け）。")
             sb.AppendLine("メリット: Intel環境で効く場合があります。")
             sb.AppendLine("注意: OpenVINOの導入状況や環境条件により、動作・性能が変わります。")
-            Return judgePrefix & sb.ToString().TrimEnd()
+            Return sb.ToString().TrimEnd()
 
         ElseIf n.Contains("clblast") OrElse n.Contains("opencl") Then
             Dim sb As New StringBuilder()
             sb.AppendLine("概要: OpenCL 系のGPU利用ビルドです（AMD/Intelなどで効く場合があります）。")
             sb.AppendLine("メリット: 条件が合えばGPUで高速化できます。")
             sb.AppendLine("注意: ドライバ依存になりやすいので、まずはCPU版で動作確認してからがおすすめです。")
-            Return judgePrefix & sb.ToString().TrimEnd()
+            Return sb.ToString().TrimEnd()
 
         ElseIf n.Contains("arm64") OrElse n.Contains("aarch64") Then
             Dim sb As New StringBuilder()
             sb.AppendLine("概要: ARM64 向けビルドです（Surface ARM など）。")
             sb.AppendLine("注意: 一般的な Intel/AMD のPCでは動作しません。")
-            Return judgePrefix & sb.ToString().TrimEnd()
+            Return sb.ToString().TrimEnd()
 
         ElseIf n.Contains("x86") OrElse n.Contains("win32") OrElse n.Contains("386") Then
             Dim sb As New StringBuilder()
@@ -527,7 +525,7 @@ Partial Public Class FormWhisperDownloader
                 sb.AppendLine("このPC判定: OSが32bitの場合はこちらが適合します。")
             End If
 
-            Return judgePrefix & sb.ToString().TrimEnd()
+            Return sb.ToString().TrimEnd()
 
         ElseIf n.Contains("x64") OrElse n.Contains("win64") OrElse n.Contains("windows-amd64") Then
             Dim sb As New StringBuilder()
@@ -541,13 +539,13 @@ Partial Public Class FormWhisperDownloader
                 sb.AppendLine("注意: OSが32bitの場合、このアセットは動作しません。")
             End If
 
-            Return judgePrefix & sb.ToString().TrimEnd()
+            Return sb.ToString().TrimEnd()
         Else
             Dim sb As New StringBuilder()
             sb.AppendLine("概要: 名前から用途が判定しづらいビルドです。")
             sb.AppendLine("推奨: まずは CPU版 x64（bin-x64 系）で動作確認 → NVIDIA GPU がある場合に cublas 系を検討、が安全です。")
 
-            Return judgePrefix & sb.ToString().TrimEnd()
+            Return sb.ToString().TrimEnd()
         End If
     End Function
     Private Sub ToggleUi(enabled As Boolean)
