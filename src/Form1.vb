@@ -1114,9 +1114,7 @@ Public Class Form1
             If chkRemoveTimestamps.Checked Then
                 ' When this box is checked, only the text after the bracket is kept. A line with
                 ' nothing after the timestamp becomes blank and is dropped below.
-                Dim bodyText As String = mt.Groups(9).Value
-
-                outLine = bodyText
+                outLine = mt.Groups(9).Value
             End If
 
         End If
@@ -1152,11 +1150,10 @@ Public Class Form1
             Dim re As New Regex("(\d+(\.\d+)?) sec")
             Dim mt As Match = re.Match(errLine)
             If mt.Success Then
-                Dim secStr As String = mt.Groups(1).Value
                 Dim secVal As Double
                 ' InvariantCulture makes "408.5" parse with a dot as the decimal point, whatever
                 ' the user's regional settings are.
-                If Double.TryParse(secStr, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, secVal) Then
+                If Double.TryParse(mt.Groups(1).Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, secVal) Then
                     totalDurationSeconds = secVal
                     AppendLog($"[INFO] 総時間: {secVal:F1} sec")
                 End If
@@ -1566,8 +1563,7 @@ Public Class Form1
             '== DropDown内の「プリセット一覧」を削除して入れ直す============
             'セパレータより下の部分をいったんクリア
             While mnuPresetRoot.DropDownItems.Count > 4
-                Dim idx = mnuPresetRoot.DropDownItems.Count - 1
-                mnuPresetRoot.DropDownItems.RemoveAt(idx)
+                mnuPresetRoot.DropDownItems.RemoveAt(mnuPresetRoot.DropDownItems.Count - 1)
             End While
 
             Dim files = System.IO.Directory.GetFiles(presetDir, "*.preset", System.IO.SearchOption.TopDirectoryOnly)
