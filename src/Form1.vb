@@ -283,7 +283,7 @@ Public Class Form1
         tt.SetToolTip(btnStop, "変換を中止します。TXTは途中まで保存されます。")
         tt.SetToolTip(chkOpenResult, "TXTがある場合、完了時に自動で開きます。")
 
-        '★追加：一括処理中も毎回開くチェックボックス
+        '★一括処理中も毎回開くチェックボックス
         y += 32
         chkOpenEachInBatch = New CheckBox() With {
         .Text = "一括中も毎回TXTを開く",
@@ -1163,7 +1163,7 @@ Public Class Form1
     End Sub
 
     '*******************************************
-    '=== 新規追加：whisper-cli decoder の自動検出 ===
+    '=== whisper-cli decoder の自動検出 ===
     '*******************************************
 
     ''' <summary>
@@ -1379,7 +1379,7 @@ Public Class Form1
     End Sub
 
     '***********************************************
-    '=== 新規追加：FormBatchInput から一括文字起こし開始 
+    '=== FormBatchInput から一括文字起こし開始 
     '***********************************************
     Public Sub StartBatch(files As List(Of String))
         ' An empty or missing list does nothing and leaves any batch state alone.
@@ -1429,7 +1429,7 @@ Public Class Form1
     End Sub
 
     '*********************************
-    '=== 新規追加：GUI全体のドラッグ＆ドロップ
+    '=== GUI全体のドラッグ＆ドロップ
     '*********************************
 
     Private Sub Form_DragEnter(sender As Object, e As DragEventArgs)

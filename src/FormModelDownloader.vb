@@ -27,7 +27,7 @@ Public Class FormModelDownloader
     Private lblStatus As Label
     Private pbProgress As ProgressBar
 
-    ' 追加：VADモデル（.onnx）用
+    ' VADモデル（.onnx）用
     Private btnVadDownload As Button
 
     ' ツールチップ
