@@ -100,7 +100,7 @@ Module Program
     ''' </summary>
     Private Iterator Function FindSegments(samples As Short(), level As Double, minSpeechMs As Integer, minSilenceMs As Integer, padMs As Integer) As IEnumerable(Of Tuple(Of Integer, Integer))
         Dim frameLen As Integer = 16000 * FRAME_MS \ 1000
-        Dim totalMs As Integer = samples.Length * 1000 \ 16000
+        Dim totalMs As Integer = CInt(samples.Length * 1000L \ 16000)
         Dim startMs As Integer = -1
         Dim lastLoudMs As Integer = -1
         For f As Integer = 0 To samples.Length \ frameLen
