@@ -751,19 +751,7 @@ Public Class Form1
             SetProgressSafe(0)
 
             '=== 一括処理中なら、このファイルを飛ばして次のファイルへ（最後なら一括処理を終える）
-            If isBatchRunning AndAlso batchQueue IsNot Nothing Then
-                batchIndex += 1
-                If batchIndex < batchQueue.Count Then
-                    AppendLog("")
-                    AppendLog($"[BATCH] {batchIndex + 1}/{batchQueue.Count} 件目を処理します: {batchQueue(batchIndex)}")
-                    StartWhisperRun(batchQueue(batchIndex), False)
-                Else
-                    AppendLog("[BATCH] 一括処理が完了しました。")
-                    isBatchRunning = False
-                    batchQueue = Nothing
-                    batchIndex = -1
-                End If
-            End If
+            StartNextBatchFile()
             Return
         End Try
 
@@ -1044,31 +1032,38 @@ Public Class Form1
             End If
 
             '=== 一括処理中の場合：次のファイルを開始 ===================
-            If isBatchRunning AndAlso batchQueue IsNot Nothing Then
-                ' The queue advances only in the non-stop branch. A nonzero exit code still moves
-                ' on to the next file.
-                batchIndex += 1   ' 次のファイルへ
+            ' The queue advances only in the non-stop branch. A nonzero exit code still moves
+            ' on to the next file.
+            StartNextBatchFile()
+        End If
+    End Sub
 
-                If batchIndex < batchQueue.Count Then
-                    Dim nextPath = batchQueue(batchIndex)
+    ''' <summary>
+    ''' In a batch run, starts the next file of the queue, or ends the batch after the last one.
+    ''' </summary>
+    Private Sub StartNextBatchFile()
+        If isBatchRunning AndAlso batchQueue IsNot Nothing Then
+            batchIndex += 1   ' 次のファイルへ
 
-                    AppendLog("")   ' 空行（ログの読みやすさ用）
-                    AppendLog($"[BATCH] {batchIndex + 1}/{batchQueue.Count} 件目を処理します: {nextPath}")
+            If batchIndex < batchQueue.Count Then
+                Dim nextPath = batchQueue(batchIndex)
 
-                    ' ログは残したまま、次ファイルを処理
-                    StartWhisperRun(nextPath, False)
+                AppendLog("")   ' 空行（ログの読みやすさ用）
+                AppendLog($"[BATCH] {batchIndex + 1}/{batchQueue.Count} 件目を処理します: {nextPath}")
 
-                    ' ★次のファイルを処理中なので、ここで終了 ★
-                    Return
-                Else
-                    ' 全てのファイル処理が完了した場合
-                    AppendLog("[BATCH] 一括処理が完了しました。")
+                ' ログは残したまま、次ファイルを処理
+                StartWhisperRun(nextPath, False)
 
-                    ' 状態をクリア
-                    isBatchRunning = False
-                    batchQueue = Nothing
-                    batchIndex = -1
-                End If
+                ' ★次のファイルを処理中なので、ここで終了 ★
+                Return
+            Else
+                ' 全てのファイル処理が完了した場合
+                AppendLog("[BATCH] 一括処理が完了しました。")
+
+                ' 状態をクリア
+                isBatchRunning = False
+                batchQueue = Nothing
+                batchIndex = -1
             End If
         End If
     End Sub
